@@ -254,6 +254,7 @@ Public Class clsCaja
             End If
 
             NadDato.Ejecutar(sSQL)
+            GrabarTarjetaCaja = True
 
         Catch ex As Exception
             Throw New TAPError(ex, NadDato)

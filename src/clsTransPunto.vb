@@ -153,7 +153,7 @@ Public Class clsTransPunto
             ActualizarTarjetaOFF = False
             ' As in ActualizarEstadoOFF, the transaction is committed only when FinTrans is True.
             NadDato.IniTrans()
-            sSQL = "UpDate TransPuntoOff Set TpfTranId = " & TransId & ",TpfTicket = " & Ticket &
+            sSQL = "UpDate TransPuntoOff Set TpfTransId = " & TransId & ",TpfTicket = " & Ticket &
                     ",TpfEstado = " & Estado & " Where TpfId = " & IdOFF
             NadDato.Ejecutar(sSQL)
             If FinTrans Then NadDato.FinTrans()
