@@ -103,7 +103,7 @@ Namespace Nad2010Dato
             For Each Col As DataColumn In dr.Table.Columns
                 If Not Col.AutoIncrement Then
                     Dim Nombre As String = "@p" & Parametros.Count
-                    Parametros.Add(Nombre, If(TypeOf dr(Col) Is Char, CStr(dr(Col)), dr(Col)))
+                    Parametros.Add(Nombre, dr(Col))
                     ColumnasParametros.Add(Col.ColumnName, Nombre)
                 End If
             Next
