@@ -115,9 +115,7 @@ Namespace Nad2010Dato
             Next
             Comando = New NpgsqlCommand(SQL, Conexion, Transaccion)
             For Each Nombre As Match In Regex.Matches(SQL, "@p\d+\b")
-                If Parametros.ContainsKey(Nombre.Value) AndAlso Not Comando.Parameters.Contains(Nombre.Value) Then
-                    Comando.Parameters.AddWithValue(Nombre.Value, Parametros(Nombre.Value))
-                End If
+                If Parametros.ContainsKey(Nombre.Value) Then Comando.Parameters.AddWithValue(Nombre.Value, Parametros(Nombre.Value))
             Next
             Parametros.Clear()
         End Function
