@@ -123,7 +123,7 @@ Public Class clsEmpresa
                     NroDocLocal = DtLocales.Rows(0).Item("LocNroDocumento") + 1
                     If NroDocLocal > 999999 Then
                         NroDocLocal = 1
-                        sSQL = "UpDate LocalEmp Set LocNroDocumento = 1 " + _
+                        sSQL = "UpDate LocalEmp Set LocNroDocumento = 0 " + _
                                "From LocalEmp Where EmpId = '" & TextoSQL(Empresa) & _
                                "' And LocId = '" & TextoSQL(Deposito) & "'"
                         If NadDato.Ejecutar(sSQL) > 0 Then

@@ -231,6 +231,10 @@ Public Class clsTransPunto
                 sSQL = NadDato.GetUpdateSQL(dr) & " Where TpoTransId = " & dr("TpoTransId") & " And EmpId = '" & SqlTexto(dr("EmpId").ToString()) & "'"
                 NadDato.Ejecutar(sSQL)
             End If
+            GrabarTarjetaTrans = True
+        Catch ex As System.Exception
+            Throw New TAPError(ex, NadDato)
+        Finally
             'Restaurar clausula de OpId D,E,F,G para Sumar o restar del monto de tarjeta trans
             Select Case dr("TpoOpId")
                 Case "D", "E", "F", "G"
@@ -239,8 +243,6 @@ Public Class clsTransPunto
                     dr("TpoAcredEmp") = dr("TpoAcredEmp") * -1
                     dr("TpoPunto") = dr("TpoPunto") * -1
             End Select
-            GrabarTarjetaTrans = True
-        Catch ex As System.Exception
         End Try
     End Function
 

@@ -34,7 +34,7 @@ Public Class EmpresaTests
         Dim Nro As Integer
         Assert.True(Empresa.ActualizarNroDocLocal("R7", "L1", Nro))
         Assert.Equal(1, Nro)
-        Assert.Equal(1, CInt(Empresa.ConsLocalId("L1", "R7").Rows(0)("LocNroDocumento")))
+        Assert.Equal(0, CInt(Empresa.ConsLocalId("L1", "R7").Rows(0)("LocNroDocumento")))
         Assert.False(Empresa.ActualizarNroDocLocal("R7", "L9", Nro))
         Assert.Equal(0, Nro)
     End Sub

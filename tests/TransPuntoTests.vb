@@ -52,6 +52,11 @@ Public Class TransPuntoTests
             Assert.Equal(Signo & "150.00 " & Signo & "150.00 " & Signo & "150.00 " & Signo & "150.00",
                          CStr(drLeida("TpoMonto") & " " & drLeida("TpoMontoAcred") & " " & drLeida("TpoAcredEmp") & " " & drLeida("TpoPunto")))
         Next
+        ' A save that fails throws, and the row keeps what it had for the next save.
+        Dim drFalla As DataRow = Online("R10", 99, "D"c, 150D)
+        drFalla("TpoAutoriz") = New String("A"c, 21)
+        Assert.Throws(Of TAPError)(Function() Trans.GrabarTarjetaTrans(drFalla, False))
+        Assert.Equal(150D, drFalla("TpoMonto"))
     End Sub
 
     ' J11
