@@ -37,7 +37,7 @@ Module Ejemplo
             dr("TpoOpId") = Operacion.Op : dr("TpoModo") = "O"c : dr("TpoLote") = 0
             dr("TpoMonto") = Operacion.Monto : dr("TpoMontoAcred") = 0 : dr("TpoAcredEmp") = 0 : dr("TpoPunto") = 0
             dr("TpoFecha") = Date.Today : dr("TpoHora") = Date.Now.ToString("HH:mm:ss")
-            If Not Trans.GrabarTarjetaTrans(dr, True) Then Throw New ApplicationException("Transaction " & TransId & " was not saved")
+            Trans.GrabarTarjetaTrans(dr, True)
         Next
 
         Dim Lote As Integer = Trans.ConsUltimoLoteTarjeta(Emp, Caj, ConId, Terminal) + 1
