@@ -166,16 +166,16 @@ Public Class clsCaja
     End Function
 
     Public Function GrabarTarjetaCaja(ByVal drTrc As DataRow, ByVal drTrcp As DataRow) As Boolean
-        Dim Error_Renamed As Boolean
-        Dim Cerrado As Boolean
+        Dim TerminalNueva As Boolean
+        Dim PlanNuevo As Boolean
         Dim drTrcVer As DataRow
         Dim dtTrc As DataTable
         Dim Where, WherePlan As String
         Dim sSQL As String
 
         Try
-            Error_Renamed = False
-            Cerrado = False
+            TerminalNueva = False
+            PlanNuevo = False
 
             sSQL = "Select * From TarjetaCaja Tc" & _
                    " Inner Join TarjetaCajaPlan Tcp On Tc.EmpId = Tcp.EmpId And Tc.ConId = Tcp.ConId And Tc.CajId = Tcp.CajId And Tc.TrcIDTerminal = Tcp.TrcIDTerminal" & _
@@ -216,12 +216,12 @@ Public Class clsCaja
                               "' And ConId = " & drTrc("ConId") & _
                               " And TrcIDTerminal = '" & TextoSQL(drTrcVer("TrcIDTerminal")) & "'"
                 Else
-                    Error_Renamed = True
+                    TerminalNueva = True
                 End If
-                Cerrado = True
+                PlanNuevo = True
             End If
 
-            If Error_Renamed Then 'provoco el insert a traves del error
+            If TerminalNueva Then 'no existe la terminal, la inserto
                 sSQL = "Insert Into TarjetaCaja (EmpId,CajId,ConId,TrcIDTerminal,TrcCodComCierre,TrcUltLineaId)" & _
                        " Values('" & TextoSQL(drTrc("EmpId")) & "','" & TextoSQL(drTrc("CajId")) & "'," & drTrc("ConId") & ",'" & TextoSQL(drTrc("TrcIDTerminal")) & "','" & TextoSQL(drTrc("TrcCodComCierre")) & "',1)"
             Else
@@ -235,7 +235,7 @@ Public Class clsCaja
 
             NadDato.Ejecutar(sSQL)
 
-            If Cerrado Then
+            If PlanNuevo Then
                 sSQL = "Insert Into TarjetaCajaPlan" & _
                        " (EmpId,CajId,ConId,TrcIDTerminal,TarId,TcpCodComercio,TcpCodComDolar,TcpLineaId)" & _
                        " Values('" & TextoSQL(drTrc("EmpId")) & "','" & TextoSQL(drTrc("CajId")) & "'," & drTrc("ConId") & _
