@@ -14,9 +14,9 @@ Public Class clsTransPunto
         ''' A VB structure must declare at least one instance field. This member exists only to
         ''' satisfy that rule; the constants carry the table and column names.
         ''' </summary>
-        Private x As Object
+        Private Relleno As Object
         Structure TransPunto
-            Private x As Object
+            Private Relleno As Object
             Const Nombre As String = "TransPunto"
             ''' <summary>
             ''' TpoTransId is not numbered by the in-memory table, so the caller must supply it.
@@ -61,7 +61,7 @@ Public Class clsTransPunto
             End Structure
         End Structure
         Structure TransPuntoOff
-            Private x As Object
+            Private Relleno As Object
             Const Nombre As String = "TransPuntoOff"
             ''' <summary>
             ''' TpfId is numbered by the in-memory table. GrabarTarjetaOFF then replaces it with the
@@ -111,7 +111,7 @@ Public Class clsTransPunto
             End Structure
         End Structure
         Structure TransPuntoOp
-            Private x As Object
+            Private Relleno As Object
             Const Nombre As String = "TransPuntoOp"
             Const AutoIncrement As Boolean = False
             Const Unique As Boolean = True
