@@ -301,7 +301,7 @@ Public Class clsTransPunto
         Dim dt As DataTable
         Dim dtp As DataTable
 
-        sSQL = "Select Top 1 Tpo.*,Tar.TarNombre,Tar.ConId From TransPuntoOff Tpo Inner Join Tarjeta Tar On Tar.TarId = Tpo.TarId Where EmpId = '" & SqlTexto(EmpId) &
+        sSQL = "Select Top 1 Tpf.*,Tar.TarNombre,Tar.ConId From TransPuntoOff Tpf Inner Join Tarjeta Tar On Tar.TarId = Tpf.TarId Where EmpId = '" & SqlTexto(EmpId) &
                 "' And CajId = '" & SqlTexto(CajaId) & "' Order By TpfTransId Desc"
         dt = NadDato.GetTable(sSQL)
         dt.TableName = "TransPuntoOff"
