@@ -10,7 +10,6 @@ Public Class CajaTests
         Return Caja.GrabarTarjetaCaja(drTrc, drTrcp)
     End Function
 
-    ' J2
     <Fact>
     Sub AcEstadoEmpCajaCambiaElProcesoQueLeeConsCaja()
         Dim Dato As Nad2010Dato.NadAccesoDato = Conexion().NadDato()
@@ -20,7 +19,6 @@ Public Class CajaTests
         Assert.Equal("P", CStr(Assert.Single(Caja.ConsCaja("J2", "01").Rows)("CajProceso")))
     End Sub
 
-    ' J3
     <Fact>
     Sub GrabarTarjetaCajaGuardaTerminalYPlan()
         Dim Caja As New clsCaja(Conexion().NadDato())
@@ -42,7 +40,7 @@ Public Class CajaTests
         Assert.Equal({"10 333 901", "20 222 901"}, Planes.Select(Function(dr) dr("TarId") & " " & dr("TcpCodComercio") & " " & dr("TrcCodComCierre")).OrderBy(Function(x) x))
     End Sub
 
-    ' J4: the till, concentrator and merchant code filters are each optional.
+    ' The till, concentrator and merchant code filters are each optional.
     <Fact>
     Sub ConsTarjetaCajaCierreFiltraPorCajaConcentradorYComercio()
         Dim Dato As Nad2010Dato.NadAccesoDato = Conexion().NadDato()
@@ -61,7 +59,7 @@ Public Class CajaTests
         Assert.Equal("T1", Terminales("01", 4, "A"))
     End Sub
 
-    ' J5: the new LecId comes back in the row.
+    ' The new LecId comes back in the row.
     <Fact>
     Sub CajaLecturaSeGuardaConsultaYBorra()
         Dim Caja As New clsCaja(Conexion().NadDato())
@@ -73,7 +71,7 @@ Public Class CajaTests
         Assert.Empty(Caja.ConsCajaLectura(CInt(dr("LecId"))).Rows)
     End Sub
 
-    ' J15: a failed statement throws TAPError and rolls back what the open transaction wrote.
+    ' A failed statement throws TAPError and rolls back what the open transaction wrote.
     <Fact>
     Sub SentenciaFallidaLanzaTAPErrorYDeshaceLaTransaccion()
         Dim Dato As Nad2010Dato.NadAccesoDato = Conexion().NadDato()

@@ -2,7 +2,7 @@ Imports System.IO
 
 Public Class ConexionTests
 
-    ' J1: each way of connecting opens the database for NadDato(), and Liberar closes it.
+    ' Each way of connecting opens the database for NadDato(), and Liberar closes it.
     <Fact>
     Sub ConectarAbreLaBaseYLiberarLaCierra()
         Dim Udl As String = Path.GetTempFileName()

@@ -1,6 +1,5 @@
 Public Class EmpresaTests
 
-    ' J6
     <Fact>
     Sub ConsultaEmpresasYLocales()
         Dim Dato As Nad2010Dato.NadAccesoDato = Conexion().NadDato()
@@ -14,7 +13,7 @@ Public Class EmpresaTests
         Assert.Equal("L2", CStr(Empresa.ConsLocal("EmpId = 'J6'", "LocId Desc").Rows(0)("LocId")))
     End Sub
 
-    ' J7: the stored number moves on by one, and the call gives it plus one.
+    ' The stored number moves on by one, and the call gives it plus one.
     <Fact>
     Sub ActualizarNroDocLocalTomaElSiguienteNumero()
         Dim Dato As Nad2010Dato.NadAccesoDato = Conexion().NadDato()

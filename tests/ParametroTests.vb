@@ -1,6 +1,5 @@
 Public Class ParametroTests
 
-    ' J8
     <Fact>
     Sub ConsultaParametros()
         Dim Dato As Nad2010Dato.NadAccesoDato = Conexion().NadDato()

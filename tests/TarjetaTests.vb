@@ -1,6 +1,5 @@
 Public Class TarjetaTests
 
-    ' J9
     <Fact>
     Sub ConsultaElCatalogoDeTarjetas()
         Dim Dato As Nad2010Dato.NadAccesoDato = Conexion().NadDato()

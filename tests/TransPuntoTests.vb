@@ -30,7 +30,6 @@ Public Class TransPuntoTests
         Return String.Join(",", dt.Rows.Cast(Of DataRow).Select(Function(dr) dr(Columna)))
     End Function
 
-    ' J10
     <Fact>
     Sub TransaccionSeGrabaActualizaYConsulta()
         Dim dr As DataRow = Online("J10", 1, "C"c, 150D)
@@ -59,7 +58,6 @@ Public Class TransPuntoTests
         Assert.Equal(150D, drFalla("TpoMonto"))
     End Sub
 
-    ' J11
     <Fact>
     Sub TransaccionOfflineSeGrabaActualizaYBorra()
         Dim TpfId As Integer = Offline("J11", 0)
@@ -79,7 +77,6 @@ Public Class TransPuntoTests
         Assert.Empty(Trans.ConsTransOFF("EmpId = 'J11'").Rows)
     End Sub
 
-    ' J12
     <Fact>
     Sub UltimaTransaccionDevuelveLaUltimaDeLaCaja()
         Online("J12", 1, "C"c, 1D)
@@ -100,7 +97,6 @@ Public Class TransPuntoTests
         Assert.Equal("TransPuntoOff 10", dt.TableName & " " & Valores(dt, "TpfTransId"))
     End Sub
 
-    ' J13
     <Fact>
     Sub CierreDeLote()
         Online("J13", 1, "C"c, 10D, Fecha:=#12/2/2026#)
@@ -130,7 +126,7 @@ Public Class TransPuntoTests
         Assert.Equal(0L, Trans.MaxLoteConcentradorCaja("R13", "01", 100, "T9"))
     End Sub
 
-    ' J14: the totals drop the sign stored for D, E, F and G.
+    ' The totals drop the sign stored for D, E, F and G.
     <Fact>
     Sub TotalesDeTarjetaYLote()
         Online("J14", 1, "E"c, 100D)
